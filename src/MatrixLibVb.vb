@@ -155,46 +155,46 @@ Public Class MatrixLibVb
     ' ------------------------------------------------------------------------
     ' Bitwise shift functions
     ' ------------------------------------------------------------------------
-    Public Shared Function RShift(ByVal lThis As Long, ByVal lBits As Long) As Long
+    Public Shared Function LShift(ByVal lThis As Long, ByVal lBits As Long) As Long
         If lBits <= 0 Then
-            RShift = lThis
+            LShift = lThis
             Exit Function
         End If
         ' Counts of 32 and up return 0; above 63 the jump to the end label also leaves the default
         ' 0.
         If lBits > 63 Then GoTo ErrorHandler
         If lBits > 31 Then
-            RShift = 0
+            LShift = 0
             Exit Function
         End If
-        ' RShift moves bits toward the high end by multiplying. Bits above 31 - lBits are dropped
+        ' LShift moves bits toward the high end by multiplying. Bits above 31 - lBits are dropped
         ' first, and bit 31 - lBits is carried into bit 31 through the Or below, keeping a signed
-        ' 32-bit pattern. Example with the table filled: RShift(3, 1) = 6.
+        ' 32-bit pattern. Example with the table filled: LShift(3, 1) = 6.
         If (lThis And (m_lPower2(31 - lBits))) = (m_lPower2(31 - lBits)) Then
-            RShift = ((lThis And (m_lPower2(31 - lBits) - 1)) * m_lPower2(lBits)) Or m_lPower2(31)
+            LShift = ((lThis And (m_lPower2(31 - lBits) - 1)) * m_lPower2(lBits)) Or m_lPower2(31)
         Else
-            RShift = ((lThis And (m_lPower2(31 - lBits) - 1)) * m_lPower2(lBits))
+            LShift = ((lThis And (m_lPower2(31 - lBits) - 1)) * m_lPower2(lBits))
         End If
 ErrorHandler:
     End Function
 
-    Public Shared Function LShift(ByVal lThis As Long, ByVal lBits As Long) As Long
+    Public Shared Function RShift(ByVal lThis As Long, ByVal lBits As Long) As Long
         If lBits <= 0 Then
-            LShift = lThis
+            RShift = lThis
             Exit Function
         End If
         If lBits > 63 Then GoTo ErrorHandler
         If lBits > 31 Then
-            LShift = 0
+            RShift = 0
             Exit Function
         End If
-        ' LShift moves bits toward the low end by integer division. For a value with bit 31 set,
-        ' that bit is cleared before dividing and put back at bit 31 - lBits. Example: LShift(8,
-        ' 2) = 2 and LShift(-2147483648, 1) = &H40000000.
+        ' RShift moves bits toward the low end by integer division. For a value with bit 31 set,
+        ' that bit is cleared before dividing and put back at bit 31 - lBits. Example: RShift(8,
+        ' 2) = 2 and RShift(-2147483648, 1) = &H40000000.
         If (lThis And m_lPower2(31)) = m_lPower2(31) Then
-            LShift = ((lThis And &H7FFFFFFF) \ m_lPower2(lBits)) Or (m_lPower2(31 - lBits))
+            RShift = ((lThis And &H7FFFFFFF) \ m_lPower2(lBits)) Or (m_lPower2(31 - lBits))
         Else
-            LShift = (lThis \ m_lPower2(lBits))
+            RShift = (lThis \ m_lPower2(lBits))
         End If
 ErrorHandler:
     End Function
@@ -960,8 +960,8 @@ ErrorHandler:
 
         VectNorm = 0
         For I = 0 To UBound(AVect)
-            ' Elements are raised to P as they are, without Math.Abs. For P = 2, (3, 4) gives 5.
-            VectNorm = VectNorm + AVect(I) ^ P
+            ' The P-norm of the magnitudes. For P = 2, (3, 4) gives 5.
+            VectNorm = VectNorm + Math.Abs(AVect(I)) ^ P
         Next
         VectNorm = VectNorm ^ (1 / P)
     End Function
@@ -972,7 +972,7 @@ ErrorHandler:
         MatNorm = 0
         For nRow = 0 To UBound(A, 1)
             For nCol = 0 To UBound(A, 2)
-                MatNorm = MatNorm + A(nRow, nCol) ^ P
+                MatNorm = MatNorm + Math.Abs(A(nRow, nCol)) ^ P
             Next
         Next
         MatNorm = MatNorm ^ (1 / P)
@@ -1277,13 +1277,12 @@ ErrorHandler:
         Dim I As Integer, J As Integer
         Dim Total As Double
 
-        ' CVect gets one element per column of A. With fewer rows than columns, the extra elements
-        ' keep the bad-data value; with more rows, the handler leaves a two-element vector whose
-        ' element 1 is the bad-data value.
-        ReDim CVect(UBound(BVect))
+        ' CVect gets one element per row of A. On a runtime error the handler leaves a
+        ' two-element vector whose element 1 is the bad-data value.
+        ReDim CVect(UBound(A, 1))
 
         On Error GoTo ErrorHandler:
-        For J = 0 To UBound(BVect)
+        For J = 0 To UBound(A, 1)
             ' Prefilling with the bad-data value means a dimension mismatch returns a vector of
             ' bad values.
             CVect(J) = mfBadDataVal
@@ -2309,7 +2308,7 @@ ErrorHandler:
                     ' itself negligible.
                     c = 0           'Cancellation of RV1(L) if L > 0
                     s = 1
-                    For I = L - 1 To K + 1 - 1
+                    For I = L To K
                         F = s * RV1(I)
                         RV1(I) = c * RV1(I)
                         If (Math.Abs(F) + Anorm = Anorm) Then
@@ -2818,9 +2817,8 @@ GaussJordanErrorHandler:
 
         'B = XT.Y
         If GetErrorCount() > nErrCount Then Exit Sub
-        ' MatMultVect resizes B to the length of Y. Only the first nNumRows elements hold XT.Y;
-        ' when Y is longer, the remaining elements keep the bad-data value. LuBackSubst works on
-        ' just the first nNumRows, and those become the coefficients.
+        ' MatMultVect resizes B to the nNumRows elements of XT.Y, which LuBackSubst turns into
+        ' the coefficients.
         MatMultVect(XTrans, Y, B)
 
         'Replace A by its LU decomposed form and solve the normal equations
