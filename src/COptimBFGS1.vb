@@ -28,7 +28,6 @@ Public Class COptimBFGS1
         MatrixLibVb.MatIdentity(fH)
         ReDim fGrad(nNumVars - 1)
         ReDim fGradNew(nNumVars - 1)
-        ReDim fDir(nNumVars - 1)
 
         fFx = MyFx(nNumVars, fX, fParam)
         CalcGrad(nNumVars, fX, fParam, fGrad, MyFx)
