@@ -759,13 +759,13 @@ ErrorHandler:
                 Sum = Sum + x
                 SumSqr = SumSqr + x * x
             Next
-        End If
 
-        Mean = Sum / N
-        ' Sample standard deviation with N - 1. Example column (1, 2, 3): Sum 6, SumSqr 14, Mean
-        ' 2, Sdev Sqrt((14 - 12) / 2) = 1. A single row gives 0/0, which is NaN in Double
-        ' arithmetic rather than an error.
-        Sdev = Math.Sqrt((SumSqr - (Sum ^ 2 / N)) / (N - 1))
+            Mean = Sum / N
+            ' Sample standard deviation with N - 1. Example column (1, 2, 3): Sum 6, SumSqr 14,
+            ' Mean 2, Sdev Sqrt((14 - 12) / 2) = 1. A single row gives 0/0, which is NaN in
+            ' Double arithmetic rather than an error.
+            Sdev = Math.Sqrt((SumSqr - (Sum ^ 2 / N)) / (N - 1))
+        End If
 
 ExitHere:
         Exit Sub
@@ -1314,11 +1314,12 @@ ErrorHandler:
         Dim DummyVect() As Double
 
         ' Results go through DummyVect because BVect is read for every row. A dimension mismatch
-        ' exits before the copy and leaves BVect unchanged.
-        ReDim DummyVect(UBound(BVect))
+        ' exits before the copy and leaves BVect unchanged; otherwise BVect gets one element per
+        ' row of A.
+        ReDim DummyVect(UBound(A, 1))
 
         On Error GoTo ErrorHandler:
-        For J = 0 To UBound(BVect)
+        For J = 0 To UBound(A, 1)
             DummyVect(J) = mfBadDataVal
         Next
 
@@ -1337,6 +1338,7 @@ ErrorHandler:
 CopyBack:
         ' The handler also resumes here, so after a runtime error BVect gets the finished rows and
         ' the bad-data value for the rest.
+        ReDim BVect(UBound(DummyVect))
         For J = 0 To UBound(BVect)
             BVect(J) = DummyVect(J)
         Next
@@ -1389,8 +1391,8 @@ ErrorHandler:
         Dim TempMat(,) As Double
 
         ' Products go into TempMat because A is read for every term; writing into A directly would
-        ' change elements still needed. The result is copied back in A's shape, so B must have as
-        ' many columns as A.
+        ' change elements still needed. A is then resized to the product's shape and gets the
+        ' result.
         ReDim TempMat(UBound(A, 1), UBound(B, 2))
 
         On Error GoTo ErrorHandler:
@@ -1409,6 +1411,7 @@ ErrorHandler:
         Next
 
 CopyBack:
+        ReDim A(UBound(TempMat, 1), UBound(TempMat, 2))
         For I = 0 To UBound(A, 1)
             For J = 0 To UBound(B, 2)
                 A(I, J) = TempMat(I, J)
@@ -2284,8 +2287,9 @@ ErrorHandler:
         'Diagonalise the bidiagonal form
 
         For K = nNumRows - 1 To 0 Step -1 'Loop over singular values
-            ' At most 30 sweeps are made for each singular value.
-            For Its = 0 To 29              'Loop over allowed iterations
+            ' At most 30 passes are made for each singular value; a value still unconverged at
+            ' the 30th is reported as a failure.
+            For Its = 1 To 30              'Loop over allowed iterations
                 Flag = True
                 For L = K To 0 Step -1     'Test for splitting
                     nm = L - 1             'Note that RV1(0) is always zero

@@ -238,10 +238,15 @@ Public Class MatrixLibTests
         V = New Double() {1, 1}
         MatrixLibVb.MatMultVectInPlace(A, V)
         AssertVect(New Double() {3, 7}, V)
+        MatrixLibVb.MatMultVectInPlace(New Double(,) {{1, 0}, {0, 1}, {1, 1}}, V)
+        AssertVect(New Double() {3, 7, 10}, V)
         MatrixLibVb.MatMultMat(A, B, C)
         AssertMat(New Double(,) {{19, 22}, {43, 50}}, C)
         MatrixLibVb.MatMultMatInPlace(C, A)
         AssertMat(New Double(,) {{85, 126}, {193, 286}}, C)
+        C = A
+        MatrixLibVb.MatMultMatInPlace(C, New Double(,) {{1, 0, 1}, {0, 1, 1}})
+        AssertMat(New Double(,) {{1, 2, 3}, {3, 4, 7}}, C)
         MatrixLibVb.MatTrans(New Double(,) {{1, 2, 3}, {4, 5, 6}}, C)
         AssertMat(New Double(,) {{1, 4}, {2, 5}, {3, 6}}, C)
         Assert.Equal(0, MatrixLibVb.GetErrorCount())
