@@ -85,7 +85,7 @@ Public Class COptimBFGS1
             MatrixLibVb.DuplicateVector(fGradNew, fGrad)
         Loop
 
-        CalcOptim = MyFx(nNumVars, fX, fParam)
+        CalcOptim = fFx
     End Function
 
     ' Gradient by central differences, with a step small against |fX(i)|.
