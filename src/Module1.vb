@@ -1,7 +1,7 @@
 Module Module1
 
     Sub Main()
-        Dim i As Integer, nNumVArs As Integer = 2
+        Dim i As Integer, nNumVars As Integer = 2
         Dim fVars() As Double, fTol() As Double
         Dim fResult As Double, fParam() As Double
         Dim fTolFx As Double, fTolGrad As Double
@@ -12,7 +12,7 @@ Module Module1
 
         ReDim fVars(1)
         ' Both arrays hold one entry per variable, so the ReDim upper bound of 1 must stay
-        ' nNumVArs - 1.
+        ' nNumVars - 1.
         fVars(0) = 0.5 : fVars(1) = 0.5
 
         ReDim fParam(1)
@@ -49,14 +49,14 @@ Module Module1
         bUseDefault = (sYorN.ToUpper = "Y")
 
         If bUseDefault = True Then
-            For i = 0 To nNumVArs - 1
+            For i = 0 To nNumVars - 1
                 Console.WriteLine("X({0}) = {1}", i + 1, fVars(i))
                 Console.WriteLine("Tolerance({0}) = {1}", i + 1, fTol(i))
             Next i
             Console.WriteLine("Function tolerance = {0}", fTolFx)
             Console.WriteLine("Maxumum cycles = {0}", nMaxCycles)
         Else
-            For i = 0 To nNumVArs - 1
+            For i = 0 To nNumVars - 1
                 fVars(i) = GetIndexedDblInput("X", i + 1, fVars(i))
                 fTol(i) = GetIndexedDblInput("Tolerance", i + 1, fTol(i))
             Next i
@@ -67,7 +67,7 @@ Module Module1
 
         Console.WriteLine("******** FINAL RESULTS *************")
 
-        fResult = OptimClass.CalcOptim(nNumVArs, fVars, fParam, _
+        fResult = OptimClass.CalcOptim(nNumVars, fVars, fParam, _
                                       fTol, fTolFx, fTolGrad, _
                                       nMaxCycles, nCycles, sMsg, _
                                       fxFx)
@@ -76,7 +76,7 @@ Module Module1
 
         'Display the results
         Console.WriteLine("Optimum at")
-        For i = 0 To nNumVArs - 1
+        For i = 0 To nNumVars - 1
             Console.WriteLine("X({0}) = {1}", i + 1, fVars(i))
         Next i
         Console.WriteLine("Function value = {0}", fResult)
