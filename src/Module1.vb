@@ -10,16 +10,14 @@ Module Module1
         Dim SayFx As SayFxDelegate, sMsg As String
         Dim sYorN As String, bUseDefault As Boolean
 
-        ReDim fVars(1)
-        ' Both arrays hold one entry per variable, so the ReDim upper bound of 1 must stay
-        ' nNumVars - 1.
+        ReDim fVars(nNumVars - 1)
         fVars(0) = 0.5 : fVars(1) = 0.5
 
-        ReDim fParam(1)
+        ReDim fParam(nNumVars - 1)
         ' None of Fx1, Fx2 or Fx3 reads fParam or N, so these zeros do not change the result.
         fParam(0) = 0.0 : fParam(1) = 0.0
 
-        ReDim fTol(1)
+        ReDim fTol(nNumVars - 1)
         fTol(0) = 0.00001 : fTol(1) = 0.00001
 
         nCycles = 0
