@@ -108,7 +108,7 @@ Module Module1
         If strInput.Trim.Length > 0 Then
             GetIntInput = CInt(Double.Parse(strInput))
         Else
-            GetIntInput = CInt(nDefInput)
+            GetIntInput = nDefInput
         End If
     End Function
 
@@ -135,7 +135,7 @@ Module Module1
         If strInput.Trim.Length > 0 Then
             GetIndexedIntInput = CInt(Double.Parse(strInput))
         Else
-            GetIndexedIntInput = CInt(nDefInput)
+            GetIndexedIntInput = nDefInput
         End If
     End Function
 
