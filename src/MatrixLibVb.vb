@@ -2476,7 +2476,7 @@ ErrorHandler:
         ' each need nNumRows elements.
         bIsSingular = False
 
-        For K = 0 To nNumRows - 1 - 1
+        For K = 0 To nNumRows - 2
             Scale = 0
             For I = K To (nNumRows - 1)
                 Scale = Max(Scale, Math.Abs(A(I, K)))
@@ -2530,7 +2530,7 @@ ErrorHandler:
         Dim I As Integer, J As Integer
         Dim Tau As Double, Sum As Double
 
-        For J = 0 To nNumRows - 1 - 1
+        For J = 0 To nNumRows - 2
             Sum = 0
             For I = J To nNumRows - 1
                 Sum += A(I, J) * BVect(I)
