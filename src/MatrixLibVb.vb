@@ -1970,15 +1970,13 @@ ErrorHandler:
         Dim Index() As Integer
         Dim Det As Double
         Dim lastErrNum As Integer
-        Dim nThisErrNum As Integer
 
         ReDim Index(nNumRows)
 
         lastErrNum = GetErrorCount()
         ' A is overwritten with its LU form.
         MV_LUDecomp(A, Index, nNumRows)
-        nThisErrNum = GetErrorCount()
-        If nThisErrNum <> lastErrNum Then
+        If GetErrorCount() <> lastErrNum Then
             ' An all-zero row returns the bad-data value. A singular matrix without such a row
             ' returns a tiny value instead, because zero pivots become 1E-15.
             MatDeterminant = mfBadDataVal
@@ -2003,15 +2001,13 @@ ErrorHandler:
         Dim X() As Double
         Dim InvA(,) As Double
         Dim lastErrNum As Integer
-        Dim nThisErrNum As Integer
 
         ReDim X(nNumRows)
         ReDim Index(nNumRows)
 
         lastErrNum = GetErrorCount()
         MV_LUDecomp(A, Index, nNumRows)
-        nThisErrNum = GetErrorCount()
-        If nThisErrNum <> lastErrNum Then
+        If GetErrorCount() <> lastErrNum Then
             ' On failure two entries are logged, the decomposition's and this one, and A is left
             ' as passed in.
             ReportError("Error", "MatInverse")
