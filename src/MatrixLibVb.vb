@@ -2957,15 +2957,15 @@ GaussJordanErrorHandler:
         Dim i As Integer, j As Integer
         Dim A(,) As Double
         Dim Lhs(,) As Double, ACopy(,) As Double
-        Dim YTNorm() As Double
+        Dim Yt() As Double
         Dim nNumCols As Integer, nErrCount As Integer
         Dim Factor As Double
-        Dim Index() As Integer, AuNorm(,) As Double
+        Dim Index() As Integer, XTrans(,) As Double
 
         nNumCols = nOrder + 1 'Includes the constant column: A0 + A1Xi + A2Xi^2 ...
 
-        ReDim YTNorm(1)
-        YTNorm(1) = 0
+        ReDim Yt(1)
+        Yt(1) = 0
         nErrCount = GetErrorCount()             'Record no of errors for future comparison
         Factor = 1
 
@@ -2985,28 +2985,28 @@ GaussJordanErrorHandler:
             Next
         Next
 
-        'AuNorm = transpose of A
-        MatTrans(A, AuNorm)
+        'XTrans = transpose of A
+        MatTrans(A, XTrans)
         If GetErrorCount() > nErrCount Then Exit Sub
 
         'Lhs = AT.A, keep a copy for the improvement step
-        MatMultMat(AuNorm, A, Lhs)
+        MatMultMat(XTrans, A, Lhs)
         ' Copied before LuDecomp overwrites Lhs, since the residual must use the undecomposed
         ' AT.A.
         DuplicateMat(Lhs, ACopy)
         If GetErrorCount() > nErrCount Then Exit Sub
 
         'B = AT.Y
-        MatMultVect(AuNorm, Y, B)
-        DuplicateVector(B, YTNorm)
+        MatMultVect(XTrans, Y, B)
+        DuplicateVector(B, Yt)
         If GetErrorCount() > nErrCount Then Exit Sub
 
         'Replace Lhs with its LU decomposed form and solve with iterative improvement
         LuDecomp(Lhs, nNumCols, Index, Factor)
         If GetErrorCount() > nErrCount Then Exit Sub
-        ' As in SolveMultiRegLu_Ex, B (holding AT.Y) is the starting guess and YTNorm the
+        ' As in SolveMultiRegLu_Ex, B (holding AT.Y) is the starting guess and Yt the
         ' right-hand side, so one step leaves the coefficients in B.
-        LuImprove(ACopy, Lhs, Index, YTNorm, B, nNumCols)
+        LuImprove(ACopy, Lhs, Index, Yt, B, nNumCols)
     End Sub
 
     ' ------------------------------------------------------------------------
