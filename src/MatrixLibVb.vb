@@ -1680,7 +1680,7 @@ ErrorHandler:
         Dim TempRowVal As Double                    'Holds value of largest row element
         Dim PivotRowVal As Double
         Dim NewSumVal As Double
-        Dim DeterminantRatio As Double
+        Dim PivotInv As Double
         Dim RowMaxValArr() As Double                'Saves inverse of largest val of each row (singular matrix check)
         Dim nPivot As Integer
 
@@ -1760,9 +1760,9 @@ ErrorHandler:
 
             'Divide by pivot element
             If (PivotRowCount <> nNumRows - 1) Then
-                DeterminantRatio = 1 / A(PivotRowCount, PivotRowCount)
+                PivotInv = 1 / A(PivotRowCount, PivotRowCount)
                 For RowCount = PivotRowCount + 1 To nNumRows - 1
-                    A(RowCount, PivotRowCount) = DeterminantRatio * A(RowCount, PivotRowCount)
+                    A(RowCount, PivotRowCount) = PivotInv * A(RowCount, PivotRowCount)
                 Next
             End If
         Next
