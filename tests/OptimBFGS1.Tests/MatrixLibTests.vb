@@ -33,7 +33,7 @@ Public Class MatrixLibTests
     Private Shared ReadOnly SysX() As Double = {1, 2, 3}
 
     <Fact>
-    Public Sub L1_ErrorLogAndBadDataValue()
+    Public Sub ErrorLogAndBadDataValue()
         Dim A(,) As Double = {{1, 2}, {3, 4}}, T(,) As Double = {{0}}
         Dim sMsgs() As String = Nothing, sSrcs() As String = Nothing, sMsg As String = "", sSrc As String = ""
 
@@ -63,7 +63,7 @@ Public Class MatrixLibTests
     End Sub
 
     <Fact>
-    Public Sub L2_ShiftsMoveBitsTheWayTheirNamesSay()
+    Public Sub ShiftsMoveBitsTheWayTheirNamesSay()
         Assert.Equal(2L, MatrixLibVb.RShift(8, 2))
         Assert.Equal(1L, MatrixLibVb.RShift(1024, 10))
         Assert.Equal(6L, MatrixLibVb.LShift(3, 1))
@@ -72,7 +72,7 @@ Public Class MatrixLibTests
     End Sub
 
     <Fact>
-    Public Sub L3_WholeMatrixComparisons()
+    Public Sub WholeMatrixComparisons()
         Dim A(,) As Double = {{1, 2}, {3, 4}}
         Assert.False(MatrixLibVb.isFullOfEqualTo(A, 1))
         Assert.True(MatrixLibVb.isFullOfEqualTo(New Double(,) {{2, 2}, {2, 2}}, 2))
@@ -86,7 +86,7 @@ Public Class MatrixLibTests
     End Sub
 
     <Fact>
-    Public Sub L4_Copies()
+    Public Sub Copies()
         Dim S(,) As Double = {{1, 2, 3}, {4, 5, 6}}, T(,) As Double = Nothing, Big(,) As Double
         Dim V() As Double = Nothing, W() As Double
 
@@ -112,7 +112,7 @@ Public Class MatrixLibTests
     End Sub
 
     <Fact>
-    Public Sub L5_Searches()
+    Public Sub Searches()
         Dim V() As Double = {1, 2, 3, 2}
         Dim M(,) As Double = {{1, 2, 3}, {4, 2, 6}, {2, 8, 9}}
         Dim nRow As Integer, nCol As Integer
@@ -137,7 +137,7 @@ Public Class MatrixLibTests
     End Sub
 
     <Fact>
-    Public Sub L6_RowsAndColumns()
+    Public Sub RowsAndColumns()
         Dim A(,) As Double = {{1, 4}, {2, 7}}, C(,) As Double = Nothing
         Dim N As Integer, fMean As Double, fSdev As Double, fMax As Double
 
@@ -166,7 +166,7 @@ Public Class MatrixLibTests
     End Sub
 
     <Fact>
-    Public Sub L7_Vectors()
+    Public Sub Vectors()
         Dim V() As Double = {1, -2, 3, -4}, W() As Double = Nothing, M(,) As Double = Nothing
 
         MatrixLibVb.VectToColumnMat(New Double() {1, 2, 3}, M)
@@ -201,7 +201,7 @@ Public Class MatrixLibTests
     End Sub
 
     <Fact>
-    Public Sub L8_MatrixArithmetic()
+    Public Sub MatrixArithmetic()
         Dim A(,) As Double = {{1, 2}, {3, 4}}, B(,) As Double = {{5, 6}, {7, 8}}, C(,) As Double = Nothing
         Dim V() As Double = Nothing, fMean As Double, I As Integer, J As Integer
 
@@ -279,7 +279,7 @@ Public Class MatrixLibTests
     End Function
 
     <Fact>
-    Public Sub L9_OuterAndInnerProducts()
+    Public Sub OuterAndInnerProducts()
         Dim A() As Double = {1, 2}, B() As Double = {3, 4}, M(,) As Double = {{1, 2}, {3, 4}}, C(,) As Double = Nothing
 
         MatrixLibVb.OpMult_Vect_VectT(A, B, C)
@@ -294,7 +294,7 @@ Public Class MatrixLibTests
     End Sub
 
     <Fact>
-    Public Sub L10_LuSolvesInvertsAndDeterminants()
+    Public Sub LuSolvesInvertsAndDeterminants()
         Dim A(,) As Double, B() As Double, X() As Double, Inv(,) As Double = Nothing, P(,) As Double = Nothing
         Dim nIndex(2) As Integer, fFactor As Double, fSign As Integer, I As Integer
 
@@ -349,7 +349,7 @@ Public Class MatrixLibTests
     End Function
 
     <Fact>
-    Public Sub L11_SvdDecomposesSingularMatricesAndSolves()
+    Public Sub SvdDecomposesSingularMatricesAndSolves()
         Dim A(,) As Double, W(2) As Double, V(2, 2) As Double, X() As Double = Nothing, fSorted() As Double
 
         A = New Double(,) {{0, 1, 2}, {0, 3, 4}, {0, 5, 6}}
@@ -373,7 +373,7 @@ Public Class MatrixLibTests
     End Sub
 
     <Fact>
-    Public Sub L12_QrSolvesAndUpdates()
+    Public Sub QrSolvesAndUpdates()
         Dim A(,) As Double, B() As Double, C(2) As Double, D(2) As Double, bSingular As Boolean
         Dim R(,) As Double, QT(,) As Double, P(,) As Double = Nothing, QTT(,) As Double = Nothing
 
@@ -405,7 +405,7 @@ Public Class MatrixLibTests
     End Sub
 
     <Fact>
-    Public Sub L13_GaussJordanInvertsAndSolves()
+    Public Sub GaussJordanInvertsAndSolves()
         Dim A(,) As Double = SysA(), B(,) As Double = {{7, 1}, {13, 2}, {1, 0}}, P(,) As Double = Nothing
         MatrixLibVb.GaussJordan(A, B, 3, 2)
         AssertMat(New Double(,) {{1, 0}, {2, 0}, {3, 1}}, B)
@@ -421,7 +421,7 @@ Public Class MatrixLibTests
     Private Shared ReadOnly RegY() As Double = {7, 6, 5, 19, 18, 26}
 
     <Fact>
-    Public Sub L14_MultipleRegressionGivesJustTheCoefficients()
+    Public Sub MultipleRegressionGivesJustTheCoefficients()
         Dim B() As Double = Nothing, Coeff() As Double = Nothing
         Dim fCoeff() As Double = {1, 2, 3}
 
@@ -438,7 +438,7 @@ Public Class MatrixLibTests
     End Sub
 
     <Fact>
-    Public Sub L15_PolynomialRegressionGivesJustTheCoefficients()
+    Public Sub PolynomialRegressionGivesJustTheCoefficients()
         Dim X() As Double = {0, 1, 2, 3, 4, 5}, Y() As Double = {1, 6, 17, 34, 57, 86}
         Dim B() As Double = Nothing, Coeff() As Double = Nothing
         Dim fCoeff() As Double = {1, 2, 3}

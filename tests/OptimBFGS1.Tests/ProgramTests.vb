@@ -28,7 +28,7 @@ Public Class ProgramTests
     End Function
 
     <Fact>
-    Public Sub P1_DefaultInputsFindTheMinimumOfFx3()
+    Public Sub DefaultInputsFindTheMinimumOfFx3()
         Dim sOut As String = RunMain("Y" & vbLf & vbLf)
         Assert.Contains("X(1) = 0.5", sOut)
         Assert.Contains("Maxumum cycles = 100", sOut)
@@ -40,7 +40,7 @@ Public Class ProgramTests
     End Sub
 
     <Fact>
-    Public Sub P2_TypedInputsTakeEffectAndBlanksKeepDefaults()
+    Public Sub TypedInputsTakeEffectAndBlanksKeepDefaults()
         ' Start (-3, 4), tolerances blank and whitespace, function tolerance 10, cycles blank:
         ' the function falls by less than 10 in the first cycle, so the run stops there, at the
         ' line-search minimum along the steepest descent (3, -1) from the typed start.
@@ -56,14 +56,14 @@ Public Class ProgramTests
     End Sub
 
     <Fact>
-    Public Sub P3_CycleLimitPrintsTheNote()
+    Public Sub CycleLimitPrintsTheNote()
         Dim sOut As String = RunMain("N" & vbLf & vbLf & vbLf & vbLf & vbLf & vbLf & "1" & vbLf & vbLf)
         Assert.Contains("** NOTE: Reached the maximum number of cycles ***", sOut)
         Assert.Equal(1, Result(sOut, "Number of iterations"))
     End Sub
 
     <Fact>
-    Public Sub P4_CalcOptimMinimisesRosenbrockAndACallersFunction()
+    Public Sub CalcOptimMinimisesRosenbrockAndACallersFunction()
         Dim fX() As Double = {-1.2, 1}, fParam() As Double = {0, 0}, fTol() As Double = {0.0000001, 0.0000001}
         Dim nCycles As Integer, sMsg As String = ""
         Dim fResult As Double = OptimClass.CalcOptim(2, fX, fParam, fTol, 0.0000000001, 0.0000001, 1000, nCycles, sMsg, AddressOf Module1.Fx2)
